@@ -308,7 +308,7 @@ Partial Public Class AjaxRequest
                     WriteConent("true")
                 End If
             Case "getpostcount"
-                If _objectType.Equals("F") Then
+                If _objectType = "F" Then
                     WriteConent(OfficeWallRepository.GetFlagPostCount(_ukey, Request("lpid")))
                 Else
                     WriteConent(OfficeWallRepository.GetPostCount(_ukey, Request("lpid"), fUserKey, postID, _isADFU))

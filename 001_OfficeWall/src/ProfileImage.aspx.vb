@@ -36,7 +36,7 @@ Public Class ProfileImage
                     PicName = "female_big.gif"
                 End If
             End If
-            Dim NoUserPhotoFilename = IO.Path.Combine(Server.MapPath("."), String.Format("images\{0}", PicName))
+            Dim NoUserPhotoFilename = IO.Path.Combine(Server.MapPath("."), String.Format("images/{0}", PicName))
             ' If the placeholder file is absent, the response carries no image.
             If Not IO.File.Exists(NoUserPhotoFilename) Then Exit Sub
 

@@ -56,10 +56,10 @@ Partial Public Class OfficeWallRepository : Implements IOfficeWallRepository
             Dim commentsCount = CShort(notifications.Count)
 
             ' Deletes the oldest read notifications so only the newest ten stay. For example, 14
-            ' read notifications means the 4 earliest by CreatedDate are removed.
+            ' read notifications means the 4 earliest by NotificationDate are removed.
             If notifications.Count > 10 Then
                 notifications = (From c In notifications
-                               Order By c.CreatedDate
+                               Order By c.NotificationDate
                                Take commentsCount - 10).ToList()
                 For Each notification In notifications
                     If notification IsNot Nothing Then

@@ -59,34 +59,95 @@ Partial Public Class OfficeWallRepository
     Public Function GetAllComment(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetAllComment
         Using _identityDb As OfficeWallEntities = New OfficeWallEntities
             ' Take(10) applies across all comments ordered by CommentID, not ten per post.
-            Dim commentQry = _identityDb.Comments.Select(Function(c) New With {
-                                                             c.PostID, c.UserKey, c.Username, c.DisplayName, c.CommentDate,
-                                                             .CurDate = Now(),
-                                                             .IsDelete = c.UserKey = currentUserKey Or isAdmin = True,
-                                                             c.CommentID, c.Message
-                                                             }).OrderBy(Function(c) c.CommentID).Take(10)
-            ' ToArray runs the query here, while the context is still open inside the Using block.
-            Return commentQry.ToArray()
+            Return CommentQuery(_identityDb.Comments, currentUserKey, isAdmin, 10)
         End Using
+    End Function
+
+    Public Function GetLatestComments(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetLatestComments
+        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
+            Dim lastView As Date = GetLastView(_identityDb, currentUserKey)
+            Return CommentQuery(_identityDb.Comments.Where(Function(c) c.CommentDate > lastView), currentUserKey, isAdmin)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Comments in CommentID order; a take above zero keeps only that many.
+    ''' </summary>
+    Private Function CommentQuery(ByVal comments As IQueryable(Of Comment), ByVal currentUserKey As String, ByVal isAdmin As Boolean, Optional ByVal take As Integer = 0) As Object
+        Dim commentQry = comments.Select(Function(c) New With {
+                                             c.PostID, c.UserKey, c.Username, c.DisplayName, c.CommentDate,
+                                             .CurDate = Now(),
+                                             .IsDelete = c.UserKey = currentUserKey Or isAdmin = True,
+                                             c.CommentID, c.Message
+                                             }).OrderBy(Function(c) c.CommentID)
+        ' ToArray runs the query here, while the caller's context is still open.
+        Return If(take > 0, commentQry.Take(take), commentQry).ToArray()
     End Function
 
     Public Function GetLatestPosts(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetLatestPosts
         Using _identityDb As OfficeWallEntities = New OfficeWallEntities
-            'Get latest view
-            Dim latestView = New With {
-                .LastView = _identityDb.ViewHistorys.Where(Function(h) h.UserKey = currentUserKey).Select(Function(h) h.LastViewDate).FirstOrDefault()}
-            ' With no ViewHistory row, FirstOrDefault gives the default date, so posts since 1900
-            ' are listed.
-            If latestView.LastView.Year <= 1900 Then
-                latestView.LastView = Convert.ToDateTime("01/01/1900")
-            End If
-            ' Reaches one minute back, e.g. a last view at 10:05 lists posts after 10:04.
-            latestView.LastView = DateAdd(DateInterval.Minute, -1, latestView.LastView)
+            Dim lastView As Date = GetLastView(_identityDb, currentUserKey)
 
-            Dim postQry = _identityDb.Posts.Where(Function(u) u.PostDate > latestView.LastView)
+            Dim postQry = _identityDb.Posts.Where(Function(u) u.PostDate > lastView)
 
             Return GetPostQuery(_identityDb, postQry, currentUserKey, isAdmin)
         End Using
+    End Function
+
+    Private Function GetLastView(ByVal _identityDb As OfficeWallEntities, ByVal currentUserKey As String) As Date
+        'Get latest view
+        Dim latestView = New With {
+            .LastView = _identityDb.ViewHistorys.Where(Function(h) h.UserKey = currentUserKey).Select(Function(h) h.LastViewDate).FirstOrDefault()}
+        ' With no ViewHistory row, FirstOrDefault gives the default date, so what came since 1900
+        ' is listed.
+        If latestView.LastView.Year <= 1900 Then
+            latestView.LastView = Convert.ToDateTime("01/01/1900")
+        End If
+        ' Reaches one minute back, e.g. a last view at 10:05 lists what came after 10:04.
+        Return DateAdd(DateInterval.Minute, -1, latestView.LastView)
+    End Function
+
+    ''' <summary>
+    ''' Newest first; totalRows counts every post in postQry, and a pageSize above zero keeps page
+    ''' pageIndex (from 0). Comments and likes are read for the kept posts only, then shaped as
+    ''' the createpost and createcomment answers of the wall.
+    ''' </summary>
+    Private Function GetPostQuery(ByVal db As OfficeWallEntities, ByVal postQry As IQueryable(Of Post), _
+        ByVal currentUserKey As String, ByVal isAdmin As Boolean, _
+        Optional ByVal pageIndex As Integer = 0, Optional ByVal pageSize As Integer = 0, _
+        Optional ByRef totalRows As Integer = 0) As Object
+        totalRows = postQry.Count()
+        postQry = postQry.OrderByDescending(Function(p) p.PostID)
+        If pageSize > 0 Then
+            postQry = postQry.Skip(pageIndex * pageSize).Take(pageSize)
+        End If
+        Dim posts = postQry.ToList()
+        Dim postIDs = posts.Select(Function(p) p.PostID).ToList()
+        Dim comments = db.Comments.Where(Function(c) postIDs.Contains(c.PostID)).OrderBy(Function(c) c.CommentID).ToList()
+        Dim likes = db.PostLikes.Where(Function(l) postIDs.Contains(l.PostID)).ToList()
+        Dim flags = db.Flags.Where(Function(f) f.UserKey = currentUserKey And postIDs.Contains(f.PostID)).Select(Function(f) f.PostID).ToList()
+
+        Return (From p In posts
+                Let postLikes = likes.Where(Function(l) l.PostID = p.PostID And Not l.CommentID.HasValue)
+                Select New With {
+                    p.PostID, p.Title, p.IsNoComments, p.UserKey, p.Username, p.DisplayName, p.Message,
+                    .IsDelete = p.UserKey = currentUserKey Or isAdmin,
+                    p.PostDate, .CurDate = Now, p.FileName, p.ImageWidth, p.ImageHeight,
+                    .PostComment = (From c In comments Where c.PostID = p.PostID
+                                    Let commentLikes = likes.Where(Function(l) l.CommentID.HasValue AndAlso l.CommentID.Value = c.CommentID)
+                                    Select New With {
+                                        c.PostID, c.UserKey, c.Username, c.DisplayName, c.CommentDate, .CurDate = Now,
+                                        .IsDelete = c.UserKey = currentUserKey Or isAdmin,
+                                        c.CommentID, c.Message,
+                                        .CommentLikeCount = commentLikes.Count(),
+                                        .IsLike = If(commentLikes.Any(Function(l) l.UserKey = currentUserKey), 1, 0),
+                                        .CommentLike = commentLikes.Select(Function(l) l.DisplayName).ToArray()
+                                    }).ToArray(),
+                    .PostLike = postLikes.Select(Function(l) l.DisplayName).ToArray(),
+                    .PostLikeCount = postLikes.Count(),
+                    .IsLike = If(postLikes.Any(Function(l) l.UserKey = currentUserKey), 1, 0),
+                    .IsFlag = If(flags.Contains(p.PostID), 1, 0)
+                }).ToArray()
     End Function
 
 

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="AjaxRequest.aspx.vb" Inherits="OfficeWall.AjaxRequest" %>

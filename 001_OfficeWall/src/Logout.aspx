@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="Logout.aspx.vb" Inherits="OfficeWall.Logout" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="ProfileImage.aspx.vb" Inherits="OfficeWall.ProfileImage" %>

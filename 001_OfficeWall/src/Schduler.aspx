@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="Schduler.aspx.vb" Inherits="OfficeWall.Schduler" %>

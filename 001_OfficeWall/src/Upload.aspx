@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="Upload.aspx.vb" Inherits="OfficeWall.Upload" %>
