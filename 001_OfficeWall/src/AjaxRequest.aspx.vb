@@ -154,6 +154,21 @@ Partial Public Class AjaxRequest
                 WriteConent(jsSerializer.Serialize(New With {.PostID = rc.PostID, .UserKey = rc.UserKey, .Username = rc.Username, .DisplayName = rc.DisplayName, .CommentDate = rc.CommentDate, .CurDate = Now, .IsDelete = True, .CommentID = rc.CommentID, .Message = rc.Message, .CommentLikeCount = 0, .IsLike = 0, .CommentLike = likes}))
 
             Case "updatecomment"
+                If Not _isAdmin Then
+                    Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
+                    If setting IsNot Nothing Then
+                        If setting.IsComment = False Then
+                            WriteConent("")
+                            Exit Sub
+                        End If
+                    End If
+                End If
+
+                Dim udc As Comment = OfficeWallRepository.FindComment(Convert.ToInt64(Request("commentid")))
+                If udc IsNot Nothing Then
+                    udc.Message = Request("message")
+                    WriteConent(OfficeWallRepository.CreateComment(udc))
+                End If
             Case "deletecomment"
                 Dim commentID As Integer = Convert.ToInt64(Request("commentid"))
                 If Not _isAdmin Then
