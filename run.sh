@@ -28,9 +28,15 @@ build() {
   return 0
 }
 
+# nginx and MariaDB stop on SIGTERM; fastcgi-mono-server4 ignores it and gets SIGKILL
 stop_all() {
-  for pid in "${PIDS[@]}"; do kill -9 "$pid" 2>/dev/null || true; done
-  wait 2>/dev/null || true
+  [ ${#PIDS[@]} -gt 0 ] || return 0
+  kill "${PIDS[@]}" 2>/dev/null || true
+  [ -n "${FCGI_PID:-}" ] && kill -9 "$FCGI_PID" 2>/dev/null
+  (sleep 20; kill -9 "${PIDS[@]}" 2>/dev/null) &
+  local killer=$!
+  wait "${PIDS[@]}" 2>/dev/null || true
+  kill "$killer" 2>/dev/null || true
 }
 
 # MariaDB on 127.0.0.1:3306 with its data in $1, and the app's user
@@ -92,11 +98,12 @@ http {
 }
 CONF
   fastcgi-mono-server4 --applications=/:"$WEB" --socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
-  PIDS+=($!)
+  FCGI_PID=$!
+  PIDS+=($FCGI_PID)
   /usr/sbin/nginx -c "$dir/nginx.conf" &
   PIDS+=($!)
   for _ in $(seq 120); do
-    curl -s -o /dev/null -m 60 http://127.0.0.1:8080/Login.aspx && return 0
+    curl -sf -o /dev/null -m 60 http://127.0.0.1:8080/Login.aspx && return 0
     sleep 1
   done
   echo "the web host did not answer" >&2

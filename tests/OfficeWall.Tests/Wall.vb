@@ -27,17 +27,17 @@ Public Class Wall
                     "&ctl00%24MainContent%24txtPassword=" & password & "&ctl00%24MainContent%24btnLogin=Sign+in")
     End Function
 
-    Public Function Send(page As String, Optional form As String = Nothing, Optional contentType As String = "application/x-www-form-urlencoded") As String
-        Return Text(SendBytes(page, If(form Is Nothing, Nothing, System.Text.Encoding.UTF8.GetBytes(form)), contentType))
+    Public Function Send(page As String, Optional form As String = Nothing, Optional bodyType As String = "application/x-www-form-urlencoded") As String
+        Return Text(SendBytes(page, If(form Is Nothing, Nothing, System.Text.Encoding.UTF8.GetBytes(form)), bodyType))
     End Function
 
-    Public Function SendBytes(page As String, body As Byte(), Optional contentType As String = "application/x-www-form-urlencoded") As Byte()
+    Public Function SendBytes(page As String, body As Byte(), Optional bodyType As String = "application/x-www-form-urlencoded") As Byte()
         Dim request = DirectCast(WebRequest.Create(BaseUrl & page), HttpWebRequest)
         request.CookieContainer = Cookies
         request.AllowAutoRedirect = False
         If body IsNot Nothing Then
             request.Method = "POST"
-            request.ContentType = contentType
+            request.ContentType = bodyType
             Using s = request.GetRequestStream() : s.Write(body, 0, body.Length) : End Using
         End If
         Using response = DirectCast(request.GetResponse(), HttpWebResponse), answer As New MemoryStream
