@@ -53,6 +53,11 @@ Public Class Wall
         Return Send("AjaxRequest.aspx?mode=" & mode & "&" & query)
     End Function
 
+    ''' <summary>createpost as the wall sends it; returns the new PostID.</summary>
+    Public Function CreatePost(Optional query As String = "Title=T&Message=M") As Integer
+        Return Json("createpost", query)("PostID")
+    End Function
+
     Public Function Json(mode As String, Optional query As String = "") As Object
         Return New JavaScriptSerializer().DeserializeObject(Ajax(mode, query))
     End Function
@@ -73,7 +78,28 @@ End Class
 ''' <summary>Rows written through the repository, as the pages write them.</summary>
 Public Module Data
     Public ReadOnly Repo As New OfficeWallRepository
-    Public Const Admin As String = "adm0001", John As String = "usr+0002", Mary As String = "usr0003"
+    Public Const AdminKey As String = "adm0001", JohnKey As String = "usr+0002", MaryKey As String = "usr0003"
+    Public ReadOnly Admin As Wall = Wall.SignIn("admin"), John As Wall = Wall.SignIn("john"), Mary As Wall = Wall.SignIn("mary")
+
+    Public Sub SetRights(userKey As String, isPost As Boolean, isComment As Boolean)
+        Dim setting = If(Repo.FindSetting(userKey), New Setting With {.UserKey = userKey, .Username = userKey})
+        setting.IsPost = isPost
+        setting.IsComment = isComment
+        Repo.SaveSetting(setting)
+    End Sub
+
+    Public Function Jpeg(width As Integer, height As Integer) As Byte()
+        Using picture As New Drawing.Bitmap(width, height), stream As New MemoryStream
+            picture.Save(stream, Drawing.Imaging.ImageFormat.Jpeg)
+            Return stream.ToArray()
+        End Using
+    End Function
+
+    Public Function Notified(toUserKey As String, postID As Integer, Optional commentID As Integer = 0, Optional likeID As Integer = 0) As Boolean
+        Using db As New OfficeWallEntities
+            Return db.Notifications.Any(Function(n) n.ToUserKey = toUserKey And n.PostID = postID And n.CommentID = commentID And n.LikeID = likeID)
+        End Using
+    End Function
 
     Public Function NewKey() As String
         Return "k" & Guid.NewGuid().ToString("N").Substring(0, 20)
