@@ -115,7 +115,7 @@ run_tests() {
   rm -rf "$RUN/testdb"
   start_db "$RUN/testdb"
   start_web
-  mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
+  mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
     "$TESTS/bin/Debug/net48/OfficeWall.Tests.dll" -parallel none 2>&1 | tee "$out" || status=1
   local line total failed skipped errors
   line=$(grep -E "Total: [0-9]+" "$out" | tail -n 1)
