@@ -1,1 +1,1 @@
-<%@ Application Language="C#" Inherits="OfficeWall.Global_asax" %>
+<%@ Application Language="C#" CodeBehind="Global_asax.vb" Inherits="OfficeWall.Global_asax" %>
