@@ -4,6 +4,7 @@
 #   bash run.sh test  : installs what is missing, builds, starts a fresh MariaDB and the web host,
 #                       runs every test under Mono and prints "N passed, N failed"
 set -euo pipefail
+export HOME=${HOME:-/root}
 ROOT=$(cd "$(dirname "$0")" && pwd)
 WEB=$ROOT/001_OfficeWall/src
 TESTS=$ROOT/tests/OfficeWall.Tests
