@@ -10,6 +10,12 @@ Public Class PostTests
         Return DirectCast(list, Object()).Select(Function(o) CInt(o(field))).ToArray()
     End Function
 
+    ''' <summary>Takes a test's picture post (through deletepost) and its uploaded file out of Files.</summary>
+    Private Shared Sub CleanUp(uploadName As String, postID As Integer)
+        If postID <> 0 Then John.Ajax("deletepost", "postid=" & postID)
+        File.Delete(Path.Combine(Wall.WebRoot, "Files/Temp", uploadName))
+    End Sub
+
     <Fact>
     Public Sub CreatePostAnswersTheNewPostAndRespectsPostingRights()
         Dim post = Repo.FindPost(John.CreatePost("Title=Hello&Message=World&IsNoComments=on"))
@@ -29,13 +35,19 @@ Public Class PostTests
     <Fact>
     Public Sub CreatePostMovesTheUploadedPictureAndKeepsAThumbnail()
         Dim name = John.Upload("p.jpg", Jpeg(800, 600))
-        Dim post = Repo.FindPost(John.CreatePost("Title=P&Message=M&hfilename=" & name))
-        Assert.Equal({800, 600}, {post.ImageWidth, post.ImageHeight})
-        Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Temp", name)))
-        Assert.True(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post", post.FileName)))
-        Using thumb = Image.FromFile(Path.Combine(Wall.WebRoot, "Files/Post/Thumb", post.FileName))
-            Assert.Equal(New Size(400, 300), thumb.Size)
-        End Using
+        Dim id = 0
+        Try
+            id = John.CreatePost("Title=P&Message=M&hfilename=" & name)
+            Dim post = Repo.FindPost(id)
+            Assert.Equal({800, 600}, {post.ImageWidth, post.ImageHeight})
+            Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Temp", name)))
+            Assert.True(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post", post.FileName)))
+            Using thumb = Image.FromFile(Path.Combine(Wall.WebRoot, "Files/Post/Thumb", post.FileName))
+                Assert.Equal(New Size(400, 300), thumb.Size)
+            End Using
+        Finally
+            CleanUp(name, id)
+        End Try
     End Sub
 
     <Fact>
@@ -54,13 +66,20 @@ Public Class PostTests
 
     <Fact>
     Public Sub DeletePostIsForTheOwnerOrAnAdminAndTakesItsFiles()
-        Dim post = Repo.FindPost(John.CreatePost("Title=P&Message=M&hfilename=" & John.Upload("d.jpg", Jpeg(10, 10))))
-        Assert.Equal("False", Mary.Ajax("deletepost", "postid=" & post.PostID))
-        Assert.Equal("True", John.Ajax("deletepost", "postid=" & post.PostID))
-        Assert.Null(Repo.FindPost(post.PostID))
-        Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post", post.FileName)))
-        Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post/Thumb", post.FileName)))
-        Assert.Equal("True", Admin.Ajax("deletepost", "postid=" & Mary.CreatePost()))
+        Dim name = John.Upload("d.jpg", Jpeg(10, 10))
+        Dim id = 0
+        Try
+            id = John.CreatePost("Title=P&Message=M&hfilename=" & name)
+            Dim post = Repo.FindPost(id)
+            Assert.Equal("False", Mary.Ajax("deletepost", "postid=" & id))
+            Assert.Equal("True", John.Ajax("deletepost", "postid=" & id))
+            Assert.Null(Repo.FindPost(id))
+            Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post", post.FileName)))
+            Assert.False(File.Exists(Path.Combine(Wall.WebRoot, "Files/Post/Thumb", post.FileName)))
+            Assert.Equal("True", Admin.Ajax("deletepost", "postid=" & Mary.CreatePost()))
+        Finally
+            CleanUp(name, id)
+        End Try
     End Sub
 
     <Fact>

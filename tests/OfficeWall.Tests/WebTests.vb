@@ -71,9 +71,13 @@ Public Class WebTests
     Public Sub UploadKeepsThePostedFileInFilesTemp()
         Dim content = {CByte(1), CByte(2), CByte(3)}
         Dim name = Wall.SignIn("john").Upload("photo.png", content)
-        Assert.EndsWith(".png", name)
-        Assert.Equal(content, File.ReadAllBytes(Path.Combine(Wall.WebRoot, "Files/Temp", name)))
-        Assert.Equal("SESSION EXPIRED", New Wall().Upload("photo.png", content))
+        Try
+            Assert.EndsWith(".png", name)
+            Assert.Equal(content, File.ReadAllBytes(Path.Combine(Wall.WebRoot, "Files/Temp", name)))
+            Assert.Equal("SESSION EXPIRED", New Wall().Upload("photo.png", content))
+        Finally
+            File.Delete(Path.Combine(Wall.WebRoot, "Files/Temp", name))
+        End Try
     End Sub
 
 End Class
