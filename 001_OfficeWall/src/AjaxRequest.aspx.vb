@@ -97,6 +97,10 @@ Partial Public Class AjaxRequest
 
                 Dim udp As Post = OfficeWallRepository.FindPost(postID)
                 If udp IsNot Nothing Then
+                    If Not _isAdmin And Not udp.UserKey = _ukey Then
+                        WriteConent("False")
+                        Exit Sub
+                    End If
                     udp.Message = Request("message")
                     WriteConent(OfficeWallRepository.CreatePost(udp))
                 End If
@@ -166,6 +170,10 @@ Partial Public Class AjaxRequest
 
                 Dim udc As Comment = OfficeWallRepository.FindComment(Convert.ToInt64(Request("commentid")))
                 If udc IsNot Nothing Then
+                    If Not _isAdmin And Not udc.UserKey = _ukey Then
+                        WriteConent("False")
+                        Exit Sub
+                    End If
                     udc.Message = Request("message")
                     WriteConent(OfficeWallRepository.CreateComment(udc))
                 End If
@@ -282,6 +290,10 @@ Partial Public Class AjaxRequest
                 WriteConent(jsSerializer.Serialize(OfficeWallRepository.UpdateNotification(notifyid)))
                 'ADVANCED SETTING
             Case "saveadvancedsetting"
+                If Not _isAdmin Then
+                    WriteConent(jsSerializer.Serialize(False))
+                    Exit Sub
+                End If
                 Dim rs As AdvancedSetting = OfficeWallRepository.FindAdvancedSetting
                 If rs Is Nothing Then
                     rs = New AdvancedSetting
@@ -309,7 +321,7 @@ Partial Public Class AjaxRequest
                 Dim list = OfficeWallRepository.GetSettings(Session("OfficeWallOMSessionKey"), _ukey)
                 WriteConent(jsSerializer.Serialize(New With {.PageIndex = 1, .Total = 0, .Data = list}))
             Case "createsetting"
-                If (Not String.IsNullOrEmpty(Request("username")) And Not String.IsNullOrEmpty(Request("userkey"))) Then
+                If _isAdmin And (Not String.IsNullOrEmpty(Request("username")) And Not String.IsNullOrEmpty(Request("userkey"))) Then
                     Dim setting = OfficeWallRepository.FindSetting(Request("userkey"))
                     If setting Is Nothing Then
                         setting = New Setting
@@ -354,7 +366,7 @@ Partial Public Class AjaxRequest
             Directory.CreateDirectory(savingThumbpath)
         End If
 
-        temppath = Path.Combine(temppath, sourceFName)
+        temppath = Path.Combine(temppath, Path.GetFileName(sourceFName))
         savingpath = Path.Combine(savingpath, destFname)
         savingThumbpath = Path.Combine(savingThumbpath, destFname)
 

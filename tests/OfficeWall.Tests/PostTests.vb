@@ -62,6 +62,8 @@ Public Class PostTests
         Dim id = John.CreatePost()
         Assert.Equal("True", John.Ajax("updatepost", "postid=" & id & "&message=Changed"))
         Assert.Equal("Changed", Repo.FindPost(id).Message)
+        Assert.Equal("False", Mary.Ajax("updatepost", "postid=" & id & "&message=Mary"))
+        Assert.Equal("Changed", Repo.FindPost(id).Message)
     End Sub
 
     <Fact>
@@ -104,6 +106,8 @@ Public Class PostTests
     Public Sub UpdateCommentChangesTheMessage()
         Dim commentID As Integer = Mary.Json("createcomment", "postid=" & John.CreatePost() & "&message=Hi")("CommentID")
         Assert.Equal("True", Mary.Ajax("updatecomment", "commentid=" & commentID & "&message=Changed"))
+        Assert.Equal("Changed", Repo.FindComment(commentID).Message)
+        Assert.Equal("False", John.Ajax("updatecomment", "commentid=" & commentID & "&message=John"))
         Assert.Equal("Changed", Repo.FindComment(commentID).Message)
     End Sub
 
@@ -194,6 +198,8 @@ Public Class PostTests
             Dim users = DirectCast(Admin.Json("userlist")("Data"), Object())
             Assert.Equal({AdminKey, JohnKey, MaryKey}, users.Select(Function(u) CStr(u("u")("UserKey"))))
             Assert.False(users.Single(Function(u) u("u")("UserKey") = MaryKey)("uf")(0)("IsComment"))
+            Assert.Equal("", Mary.Ajax("createsetting", "username=mary&userkey=" & MaryKey & "&ispost=true&iscomment=true"))
+            Assert.False(Repo.FindSetting(MaryKey).IsComment)
         Finally
             SetRights(MaryKey, True, True)
         End Try

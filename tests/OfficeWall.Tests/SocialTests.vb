@@ -121,6 +121,8 @@ Public Class SocialTests
         Assert.Equal(45, Admin.Json("advancedsetting")("PostDeletePeriod"))
         Assert.Equal("true", Admin.Ajax("saveadvancedsetting", "postdeleteperiod=60"))
         Assert.Equal(60, Admin.Json("advancedsetting")("PostDeletePeriod"))
+        Assert.Equal("false", Mary.Ajax("saveadvancedsetting", "postdeleteperiod=1"))
+        Assert.Equal(60, Admin.Json("advancedsetting")("PostDeletePeriod"))
     End Sub
 
 End Class
