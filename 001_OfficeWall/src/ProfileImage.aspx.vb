@@ -77,7 +77,7 @@ Public Class ProfileImage
         End If
 
         Try
-            Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+            Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
                 Using bw As New System.IO.BinaryWriter(fs)
                     bw.Write(ImageData)
                     bw.Flush()
@@ -85,6 +85,7 @@ Public Class ProfileImage
                 End Using
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 

@@ -18,10 +18,10 @@ Public Class Schduler
             OfficeWallRepository.DeletePost(deleteDateTime)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
-        ' Written whether or not the deletion succeeded.
+        ' Written only when the deletion succeeded.
         Response.Write("Done")
         Response.End()
     End Sub
