@@ -168,7 +168,7 @@ Partial Public Class OfficeWallRepository
                 ' A new record gets no favourite-post date here; SaveFavUserPostDate sets it.
                 vHistory = New ViewHistory
             Else
-                If IsDBNull(vHistory.LastViewFavUserPostDate) Then
+                If vHistory.LastViewFavUserPostDate Is Nothing Then
                     vHistory.LastViewFavUserPostDate = Now
                 End If
             End If

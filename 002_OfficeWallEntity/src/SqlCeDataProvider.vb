@@ -20,7 +20,7 @@ Public Class SqlCeDataProvider
     ''' </summary>
     Public Shared Sub SetDatabaseInitializer()
 
-        Dim sSdfPath As String = IO.Path.Combine(HttpContext.Current.Server.MapPath("."), "App_Data\OfficeWall.sdf")
+        Dim sSdfPath As String = IO.Path.Combine(HttpContext.Current.Server.MapPath("~"), "App_Data\OfficeWall.sdf")
 
 
         ' Set first so contexts without their own connection string use SQL Server Compact 4.0.
