@@ -18,10 +18,10 @@ Public Interface IOfficeWallRepository
     Function GetLatestComments(currentUserKey As String, isAdmin As Boolean) As Object
 
     ''' <summary>
-    ''' lastPostDate is an Integer, not a Date; the optional filters mirror GetAllPost's, without
+    ''' Counts posts with an ID below lastPostID; the optional filters mirror GetAllPost's, without
     ''' isFlagPost.
     ''' </summary>
-    Function GetPostCount(currentUserKey As String, lastPostDate As Integer,
+    Function GetPostCount(currentUserKey As String, lastPostID As Integer,
                                Optional fUserKey As String = "", Optional postID As Integer = Nothing, Optional isFavUserPost As Boolean = Nothing) As Integer
     Function GetFavUserPostCount(currentUserKey As String) As Integer
     Function CreatePost(post As Post) As Boolean
@@ -49,9 +49,9 @@ Public Interface IOfficeWallRepository
     Function DeleteFlag(postID As Integer, userKey As String) As Boolean
     Function GetFlagPostCount(currentUserKey As String) As Integer
     ''' <summary>
-    ''' The second overload adds the same Integer lastPostDate as GetPostCount.
+    ''' The second overload counts only posts below lastPostID, as GetPostCount does.
     ''' </summary>
-    Function GetFlagPostCount(currentUserKey As String, lastPostDate As Integer) As Integer
+    Function GetFlagPostCount(currentUserKey As String, lastPostID As Integer) As Integer
 
 #End Region
 

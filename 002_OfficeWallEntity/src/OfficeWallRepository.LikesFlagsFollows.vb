@@ -3,7 +3,7 @@ Imports OfficeWall.Entity.Extensions
 Partial Public Class OfficeWallRepository
     Implements IOfficeWallRepository
 
-#Region " ViewHistory "
+#Region " Post Like "
 
 #Region " Method "
 

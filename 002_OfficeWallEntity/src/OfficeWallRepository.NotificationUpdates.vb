@@ -53,14 +53,14 @@ Partial Public Class OfficeWallRepository : Implements IOfficeWallRepository
 
             Dim notifications = context.Notifications.Where(Function(n) n.ToUserKey = currentUserKey And n.IsRead = True).ToList()
 
-            Dim commentsCount = CShort(notifications.Count)
+            Dim notificationCount = notifications.Count
 
             ' Deletes the oldest read notifications so only the newest ten stay. For example, 14
             ' read notifications means the 4 earliest by NotificationDate are removed.
             If notifications.Count > 10 Then
                 notifications = (From c In notifications
                                Order By c.NotificationDate
-                               Take commentsCount - 10).ToList()
+                               Take notificationCount - 10).ToList()
                 For Each notification In notifications
                     If notification IsNot Nothing Then
                         context.Notifications.Remove(notification)

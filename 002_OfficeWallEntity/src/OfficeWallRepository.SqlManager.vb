@@ -10,12 +10,12 @@ Partial Public Class OfficeWallRepository
     ''' </summary>
     Public Function GetAdvancedSetting() As Object Implements IOfficeWallRepository.GetAdvancedSetting
         Using context As New OfficeWallEntities
-            Dim guery = From a In context.AdvancedSettings
+            Dim query = From a In context.AdvancedSettings
             Select New With {.SettingID = a.SettingID,
                              .PostDeletePeriod = a.PostDeletePeriod}
             ' FirstOrDefault runs the query here, inside the Using block, so the result is read
             ' before the context is disposed.
-            Return guery.FirstOrDefault
+            Return query.FirstOrDefault
         End Using
     End Function
 

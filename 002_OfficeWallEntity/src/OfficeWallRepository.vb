@@ -14,8 +14,8 @@ Partial Public Class OfficeWallRepository
         ByRef totalRows As Integer, Optional ByVal fUserKey As String = "", _
         Optional ByVal postID As Integer = 0, _
         Optional ByVal isFavUserPost As Boolean = False, Optional ByVal isFlagPost As Boolean = False) As Object Implements IOfficeWallRepository.GetAllPost
-        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
-            Dim postQry As IQueryable(Of Post) = _identityDb.Posts
+        Using db As New OfficeWallEntities
+            Dim postQry As IQueryable(Of Post) = db.Posts
             ' An empty or Nothing fUserKey applies no author filter, and a postID of zero or less
             ' applies no post filter.
             If Not String.IsNullOrEmpty(fUserKey) Then 'filter by UserKey 
@@ -30,7 +30,7 @@ Partial Public Class OfficeWallRepository
                 ' Keeps only posts whose author appears as a FriendUserKey in the current user's
                 ' UserFriends rows.
                 postQry = (From p In postQry
-                           Join f In _identityDb.UserFriends
+                           Join f In db.UserFriends
                                On p.UserKey Equals f.FriendUserKey
                            Where f.UserKey = currentUserKey
                            Select p)
@@ -38,35 +38,35 @@ Partial Public Class OfficeWallRepository
 
             If isFlagPost Then
                 postQry = (From p In postQry
-                           Join f In _identityDb.Flags
+                           Join f In db.Flags
                                On p.PostID Equals f.PostID
                            Where f.UserKey = currentUserKey
                            Select p)
             End If
 
-            Return GetPostQuery(_identityDb, postQry, currentUserKey, isAdmin, _
+            Return GetPostQuery(db, postQry, currentUserKey, isAdmin, _
                                 pageIndex, pageSize, totalRows)
         End Using
     End Function
     Public Function GetPost(ByVal postID As Integer, ByVal currentUserKey As String, _
         ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetPost
-        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
-            Dim postQry = _identityDb.Posts.Where(Function(p) p.PostID = postID)
-            Return GetPostQuery(_identityDb, postQry, currentUserKey, isAdmin)
+        Using db As New OfficeWallEntities
+            Dim postQry = db.Posts.Where(Function(p) p.PostID = postID)
+            Return GetPostQuery(db, postQry, currentUserKey, isAdmin)
         End Using
     End Function
 
     Public Function GetAllComment(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetAllComment
-        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
+        Using db As New OfficeWallEntities
             ' Take(10) applies across all comments ordered by CommentID, not ten per post.
-            Return CommentQuery(_identityDb.Comments, currentUserKey, isAdmin, 10)
+            Return CommentQuery(db.Comments, currentUserKey, isAdmin, 10)
         End Using
     End Function
 
     Public Function GetLatestComments(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetLatestComments
-        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
-            Dim lastView As Date = GetLastView(_identityDb, currentUserKey)
-            Return CommentQuery(_identityDb.Comments.Where(Function(c) c.CommentDate > lastView), currentUserKey, isAdmin)
+        Using db As New OfficeWallEntities
+            Dim lastView As Date = GetLastView(db, currentUserKey)
+            Return CommentQuery(db.Comments.Where(Function(c) c.CommentDate > lastView), currentUserKey, isAdmin)
         End Using
     End Function
 
@@ -85,26 +85,25 @@ Partial Public Class OfficeWallRepository
     End Function
 
     Public Function GetLatestPosts(ByVal currentUserKey As String, ByVal isAdmin As Boolean) As Object Implements IOfficeWallRepository.GetLatestPosts
-        Using _identityDb As OfficeWallEntities = New OfficeWallEntities
-            Dim lastView As Date = GetLastView(_identityDb, currentUserKey)
+        Using db As New OfficeWallEntities
+            Dim lastView As Date = GetLastView(db, currentUserKey)
 
-            Dim postQry = _identityDb.Posts.Where(Function(u) u.PostDate > lastView)
+            Dim postQry = db.Posts.Where(Function(u) u.PostDate > lastView)
 
-            Return GetPostQuery(_identityDb, postQry, currentUserKey, isAdmin)
+            Return GetPostQuery(db, postQry, currentUserKey, isAdmin)
         End Using
     End Function
 
-    Private Function GetLastView(ByVal _identityDb As OfficeWallEntities, ByVal currentUserKey As String) As Date
+    Private Function GetLastView(ByVal db As OfficeWallEntities, ByVal currentUserKey As String) As Date
         'Get latest view
-        Dim latestView = New With {
-            .LastView = _identityDb.ViewHistorys.Where(Function(h) h.UserKey = currentUserKey).Select(Function(h) h.LastViewDate).FirstOrDefault()}
+        Dim lastView As Date = db.ViewHistorys.Where(Function(h) h.UserKey = currentUserKey).Select(Function(h) h.LastViewDate).FirstOrDefault()
         ' With no ViewHistory row, FirstOrDefault gives the default date, so what came since 1900
         ' is listed.
-        If latestView.LastView.Year <= 1900 Then
-            latestView.LastView = Convert.ToDateTime("01/01/1900")
+        If lastView.Year <= 1900 Then
+            lastView = Convert.ToDateTime("01/01/1900")
         End If
         ' Reaches one minute back, e.g. a last view at 10:05 lists what came after 10:04.
-        Return DateAdd(DateInterval.Minute, -1, latestView.LastView)
+        Return DateAdd(DateInterval.Minute, -1, lastView)
     End Function
 
     ''' <summary>
