@@ -7,7 +7,7 @@ Partial Public Class AjaxRequest
     Inherits OfficeWallWebPage
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
-        If String.IsNullOrEmpty(Session("OfficeWallOMUserName")) Then
+        If String.IsNullOrEmpty(Session(OfficeWallUserNameKey)) Then
             Response.Write("SESSION EXPIRED")
             Response.End()
         Else
@@ -16,23 +16,22 @@ Partial Public Class AjaxRequest
     End Sub
 #Region "ProcessAction"
     Private Sub ProcessAction()
-        Dim OfficeMessageWallConfig As String = String.Empty
         Dim jsSerializer As New JavaScriptSerializer()
-        Dim _uname As String = Convert.ToString(Session("OfficeWallOMUserName"))
-        Dim _ukey As String = Convert.ToString(Session("OfficeWallOMUserKey"))
-        Dim _dname As String = Convert.ToString(Session("OfficeWallOMDisplayName"))
+        Dim _uname As String = Convert.ToString(Session(OfficeWallUserNameKey))
+        Dim _ukey As String = Convert.ToString(Session(OfficeWallUserKey))
+        Dim _dname As String = Convert.ToString(Session(OfficeWallDisplayNameKey))
         Dim _mode As String = Request("mode").ToLower
         Dim _objectType As String = Request("type")
         Dim fUserKey As String = Request("fuserkey")
         Dim postID As Integer = Convert.ToInt64(Request("postid"))
 
-        Dim _isAdmin As Boolean = Convert.ToBoolean(Session("OfficeWallOMIsAdmin"))
-        Dim _isADFU As Boolean = IIf(_objectType = "AFU", True, False) 'Popup in AD friend user selection - is show all post
-        Dim _isFav As Boolean = IIf(_objectType = "F", True, False) 'Popup in Favourite post - is show all post
+        Dim _isAdmin As Boolean = Convert.ToBoolean(Session(OfficeWallIsAdminKey))
+        Dim _isFavUserPost As Boolean = IIf(_objectType = "AFU", True, False) 'Popup in AD friend user selection - is show all post
+        Dim _isFlagPost As Boolean = IIf(_objectType = "F", True, False) 'Popup in Favourite post - is show all post
 
         Dim _pageIndex As Int16 = Convert.ToInt16(Request("pindex"))
         Dim _pageSize As Int16 = Convert.ToInt16(Request("psize"))
-        Dim _isCommentCreated As Boolean = False
+        Dim _isCreated As Boolean = False
 
 
         If Not String.IsNullOrEmpty(fUserKey) Then
@@ -48,7 +47,7 @@ Partial Public Class AjaxRequest
                     Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                     If setting IsNot Nothing Then
                         If setting.IsPost = False Then
-                            WriteConent("")
+                            WriteContent("")
                             Exit Sub
                         End If
                     End If
@@ -80,16 +79,16 @@ Partial Public Class AjaxRequest
                         SaveNotification(rp.PostID, 0, 0, True, "")
                     End If
                 End If
+                Dim comments(-1) As String
                 Dim likes(-1) As String
-                Dim cmtKeys(-1) As String
-                WriteConent(jsSerializer.Serialize(New With {.PostID = rp.PostID, .Title = rp.Title, .IsNoComments = rp.IsNoComments, .UserKey = rp.UserKey, .Username = rp.Username, .DisplayName = rp.DisplayName, .Message = rp.Message, .IsDelete = True, .PostDate = rp.PostDate, .CurDate = Now, .FileName = rp.FileName, .ImageWidth = rp.ImageWidth, .ImageHeight = rp.ImageHeight, .PostComment = likes, .PostLike = cmtKeys, .PostLikeCount = 0, .IsLike = 0, .IsFlag = 0}))
+                WriteContent(jsSerializer.Serialize(New With {.PostID = rp.PostID, .Title = rp.Title, .IsNoComments = rp.IsNoComments, .UserKey = rp.UserKey, .Username = rp.Username, .DisplayName = rp.DisplayName, .Message = rp.Message, .IsDelete = True, .PostDate = rp.PostDate, .CurDate = Now, .FileName = rp.FileName, .ImageWidth = rp.ImageWidth, .ImageHeight = rp.ImageHeight, .PostComment = comments, .PostLike = likes, .PostLikeCount = 0, .IsLike = 0, .IsFlag = 0}))
 
             Case "updatepost"
                 If Not _isAdmin Then
                     Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                     If setting IsNot Nothing Then
                         If setting.IsPost = False Then
-                            WriteConent("")
+                            WriteContent("")
                             Exit Sub
                         End If
                     End If
@@ -98,34 +97,34 @@ Partial Public Class AjaxRequest
                 Dim udp As Post = OfficeWallRepository.FindPost(postID)
                 If udp IsNot Nothing Then
                     If Not _isAdmin And Not udp.UserKey = _ukey Then
-                        WriteConent("False")
+                        WriteContent("False")
                         Exit Sub
                     End If
                     udp.Message = Request("message")
-                    WriteConent(OfficeWallRepository.CreatePost(udp))
+                    WriteContent(OfficeWallRepository.CreatePost(udp))
                 End If
             Case "deletepost"
                 Dim dp As Post = OfficeWallRepository.FindPost(postID)
                 If dp IsNot Nothing Then
                     If Not _isAdmin Then
                         If Not dp.UserKey = _ukey Then
-                            WriteConent("False")
+                            WriteContent("False")
                             Exit Sub
                         End If
 
                         Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                         If setting IsNot Nothing Then
                             If setting.IsPost = False Then
-                                WriteConent("False")
+                                WriteContent("False")
                                 Exit Sub
                             End If
                         End If
                     End If
 
                     DeleteFile(dp.FileName)
-                    WriteConent(OfficeWallRepository.DeletePost(postID))
+                    WriteContent(OfficeWallRepository.DeletePost(postID))
                 Else
-                    WriteConent("False")
+                    WriteContent("False")
                 End If
 
                 'COMMENT
@@ -134,7 +133,7 @@ Partial Public Class AjaxRequest
                     Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                     If setting IsNot Nothing Then
                         If setting.IsComment = False Then
-                            WriteConent("")
+                            WriteContent("")
                             Exit Sub
                         End If
                     End If
@@ -147,22 +146,22 @@ Partial Public Class AjaxRequest
                 rc.DisplayName = _dname
                 rc.CommentDate = Now
                 rc.Message = Request("message")
-                _isCommentCreated = OfficeWallRepository.CreateComment(rc)
+                _isCreated = OfficeWallRepository.CreateComment(rc)
 
-                If _isCommentCreated Then
+                If _isCreated Then
                     Dim post As Post = OfficeWallRepository.FindPost(rc.PostID)
                     SaveNotification(rc.PostID, rc.CommentID, 0, False, post.UserKey)
                 End If
                 Dim likes(-1) As String
 
-                WriteConent(jsSerializer.Serialize(New With {.PostID = rc.PostID, .UserKey = rc.UserKey, .Username = rc.Username, .DisplayName = rc.DisplayName, .CommentDate = rc.CommentDate, .CurDate = Now, .IsDelete = True, .CommentID = rc.CommentID, .Message = rc.Message, .CommentLikeCount = 0, .IsLike = 0, .CommentLike = likes}))
+                WriteContent(jsSerializer.Serialize(New With {.PostID = rc.PostID, .UserKey = rc.UserKey, .Username = rc.Username, .DisplayName = rc.DisplayName, .CommentDate = rc.CommentDate, .CurDate = Now, .IsDelete = True, .CommentID = rc.CommentID, .Message = rc.Message, .CommentLikeCount = 0, .IsLike = 0, .CommentLike = likes}))
 
             Case "updatecomment"
                 If Not _isAdmin Then
                     Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                     If setting IsNot Nothing Then
                         If setting.IsComment = False Then
-                            WriteConent("")
+                            WriteContent("")
                             Exit Sub
                         End If
                     End If
@@ -171,11 +170,11 @@ Partial Public Class AjaxRequest
                 Dim udc As Comment = OfficeWallRepository.FindComment(Convert.ToInt64(Request("commentid")))
                 If udc IsNot Nothing Then
                     If Not _isAdmin And Not udc.UserKey = _ukey Then
-                        WriteConent("False")
+                        WriteContent("False")
                         Exit Sub
                     End If
                     udc.Message = Request("message")
-                    WriteConent(OfficeWallRepository.CreateComment(udc))
+                    WriteContent(OfficeWallRepository.CreateComment(udc))
                 End If
             Case "deletecomment"
                 Dim commentID As Integer = Convert.ToInt64(Request("commentid"))
@@ -183,21 +182,21 @@ Partial Public Class AjaxRequest
                     Dim cmt As Comment = OfficeWallRepository.FindComment(commentID)
                     If cmt IsNot Nothing Then
                         If Not cmt.UserKey = _ukey Then
-                            WriteConent("False")
+                            WriteContent("False")
                             Exit Sub
                         End If
 
                         Dim setting As Setting = OfficeWallRepository.FindSetting(_ukey)
                         If setting IsNot Nothing Then
                             If setting.IsComment = False Then
-                                WriteConent("False")
+                                WriteContent("False")
                                 Exit Sub
                             End If
                         End If
                     End If
                 End If
                 OfficeWallRepository.DeleteNotification(commentID, 0)
-                WriteConent(OfficeWallRepository.DeleteComment(commentID))
+                WriteContent(OfficeWallRepository.DeleteComment(commentID))
 
                 'LIKE
             Case "savelike"
@@ -216,47 +215,47 @@ Partial Public Class AjaxRequest
                         [like].UserKey = _ukey
                         [like].DisplayName = _dname
                         [like].LikeDate = Now
-                        _isCommentCreated = OfficeWallRepository.CreatePostLike([like])
-                        If _isCommentCreated Then
+                        _isCreated = OfficeWallRepository.CreatePostLike([like])
+                        If _isCreated Then
                             Dim ownerkey As String = String.Empty
                             If commentID = 0 Then
-                                Dim place As Post = OfficeWallRepository.FindPost(postID)
-                                If Not place Is Nothing Then
-                                    ownerkey = place.UserKey
+                                Dim post As Post = OfficeWallRepository.FindPost(postID)
+                                If Not post Is Nothing Then
+                                    ownerkey = post.UserKey
                                 End If
                             Else
-                                Dim place As Comment = OfficeWallRepository.FindComment(commentID)
-                                If Not place Is Nothing Then
-                                    ownerkey = place.UserKey
+                                Dim comment As Comment = OfficeWallRepository.FindComment(commentID)
+                                If Not comment Is Nothing Then
+                                    ownerkey = comment.UserKey
                                 End If
                             End If
 
                             SaveNotification(postID, commentID, [like].LikeID, False, ownerkey)
                         End If
                     End If
-                    WriteConent(_isCommentCreated)
+                    WriteContent(_isCreated)
                 Else
                     If Not [like] Is Nothing Then
                         OfficeWallRepository.DeleteNotification(commentID, [like].LikeID)
                     End If
-                    WriteConent(OfficeWallRepository.DeletePostLike(postID, commentID, _ukey))
+                    WriteContent(OfficeWallRepository.DeletePostLike(postID, commentID, _ukey))
                 End If
             Case "postlikelist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetPostLike(_ukey, postID, Convert.ToInt64(Request("commentid")))))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetPostLike(_ukey, postID, Convert.ToInt64(Request("commentid")))))
 
             Case "latestpostlikelist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetLatestPostLike(_ukey)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetLatestPostLike(_ukey)))
 
             Case "saveflag"
                 Dim _isFlag As Boolean = IIf(Val(Request("flag")) = 1, True, False)
                 If _isFlag Then
-                    Dim rp As New Flag
-                    rp.FlagID = 0
-                    rp.PostID = postID
-                    rp.UserKey = _ukey
-                    WriteConent(OfficeWallRepository.CreateFlag(rp))
+                    Dim flag As New Flag
+                    flag.FlagID = 0
+                    flag.PostID = postID
+                    flag.UserKey = _ukey
+                    WriteContent(OfficeWallRepository.CreateFlag(flag))
                 Else
-                    WriteConent(OfficeWallRepository.DeleteFlag(postID, _ukey))
+                    WriteContent(OfficeWallRepository.DeleteFlag(postID, _ukey))
                 End If
 
                 'FRIEND
@@ -266,12 +265,12 @@ Partial Public Class AjaxRequest
                 rf.UserKey = _ukey
                 rf.FriendUserKey = fUserKey
                 rf.FriendDisplayName = Request("fdname")
-                WriteConent(OfficeWallRepository.CreateUserFriend(rf))
+                WriteContent(OfficeWallRepository.CreateUserFriend(rf))
 
             Case "deletefriend"
-                WriteConent(OfficeWallRepository.DeleteUserFriend(_ukey, fUserKey))
+                WriteContent(OfficeWallRepository.DeleteUserFriend(_ukey, fUserKey))
             Case "friendlist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetUserFriend(_ukey)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetUserFriend(_ukey)))
 
             Case "notificationlist"
                 Dim unreadOnly As Boolean = Convert.ToInt16(Request("unreadonly")) = 1
@@ -282,16 +281,16 @@ Partial Public Class AjaxRequest
                     rs = jsSerializer.Serialize(OfficeWallRepository.GetNotification(_ukey))
                 End If
                 OfficeWallRepository.UpdateNotification(_ukey)
-                WriteConent(rs)
+                WriteContent(rs)
             Case "notificationcount"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetNotificationCount(_ukey)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetNotificationCount(_ukey)))
             Case "updatenotification"
                 Dim notifyid As Integer = Convert.ToInt32(Request("notifyid"))
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.UpdateNotification(notifyid)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.UpdateNotification(notifyid)))
                 'ADVANCED SETTING
             Case "saveadvancedsetting"
                 If Not _isAdmin Then
-                    WriteConent(jsSerializer.Serialize(False))
+                    WriteContent(jsSerializer.Serialize(False))
                     Exit Sub
                 End If
                 Dim rs As AdvancedSetting = OfficeWallRepository.FindAdvancedSetting
@@ -299,27 +298,27 @@ Partial Public Class AjaxRequest
                     rs = New AdvancedSetting
                 End If
                 rs.PostDeletePeriod = Convert.ToInt16(Request("postdeleteperiod"))
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.CreateAdvancedSetting(rs)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.CreateAdvancedSetting(rs)))
             Case "advancedsetting"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetAdvancedSetting))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetAdvancedSetting))
 
             Case "postlist"
                 'POSTS AND COMMENT
                 Dim totalRow As Integer
-                Dim list = OfficeWallRepository.GetAllPost(_ukey, _uname, _isAdmin, _pageIndex, _pageSize, totalRow, fUserKey, postID, _isADFU, _isFav)
-                WriteConent(jsSerializer.Serialize(New With {.Total = totalRow, .Data = list}))
+                Dim list = OfficeWallRepository.GetAllPost(_ukey, _uname, _isAdmin, _pageIndex, _pageSize, totalRow, fUserKey, postID, _isFavUserPost, _isFlagPost)
+                WriteContent(jsSerializer.Serialize(New With {.Total = totalRow, .Data = list}))
             Case "postdetail"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetPost(postID, _ukey, _isAdmin)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetPost(postID, _ukey, _isAdmin)))
             Case "commentlist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetAllComment(_ukey, _isAdmin)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetAllComment(_ukey, _isAdmin)))
             Case "latestpostlist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetLatestPosts(_ukey, _isAdmin)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetLatestPosts(_ukey, _isAdmin)))
             Case "latestcommentlist"
-                WriteConent(jsSerializer.Serialize(OfficeWallRepository.GetLatestComments(_ukey, _isAdmin)))
+                WriteContent(jsSerializer.Serialize(OfficeWallRepository.GetLatestComments(_ukey, _isAdmin)))
                 'USER
             Case "userlist"
-                Dim list = OfficeWallRepository.GetSettings(Session("OfficeWallOMSessionKey"), _ukey)
-                WriteConent(jsSerializer.Serialize(New With {.PageIndex = 1, .Total = 0, .Data = list}))
+                Dim list = OfficeWallRepository.GetSettings(Session(OfficeWallSessionKey), _ukey)
+                WriteContent(jsSerializer.Serialize(New With {.PageIndex = 1, .Total = 0, .Data = list}))
             Case "createsetting"
                 If _isAdmin And (Not String.IsNullOrEmpty(Request("username")) And Not String.IsNullOrEmpty(Request("userkey"))) Then
                     Dim setting = OfficeWallRepository.FindSetting(Request("userkey"))
@@ -332,22 +331,22 @@ Partial Public Class AjaxRequest
                     setting.IsComment = Request("iscomment")
 
                     OfficeWallRepository.SaveSetting(setting)
-                    WriteConent("true")
+                    WriteContent("true")
                 End If
             Case "getpostcount"
                 If _objectType = "F" Then
-                    WriteConent(OfficeWallRepository.GetFlagPostCount(_ukey, Request("lpid")))
+                    WriteContent(OfficeWallRepository.GetFlagPostCount(_ukey, Request("lpid")))
                 Else
-                    WriteConent(OfficeWallRepository.GetPostCount(_ukey, Request("lpid"), fUserKey, postID, _isADFU))
+                    WriteContent(OfficeWallRepository.GetPostCount(_ukey, Request("lpid"), fUserKey, postID, _isFavUserPost))
                 End If
             Case "getflagpostcount"
-                WriteConent(OfficeWallRepository.GetFlagPostCount(_ukey))
+                WriteContent(OfficeWallRepository.GetFlagPostCount(_ukey))
             Case "favuserpostcount"
                 Dim count As Int16 = OfficeWallRepository.GetFavUserPostCount(_ukey)
                 OfficeWallRepository.SaveFavUserPostDate(_ukey, _uname)
-                WriteConent(count)
+                WriteContent(count)
             Case "savefavuserviewpostdate"
-                WriteConent(OfficeWallRepository.SaveFavUserPostDate(_ukey, _uname))
+                WriteContent(OfficeWallRepository.SaveFavUserPostDate(_ukey, _uname))
         End Select
     End Sub
 #End Region
@@ -394,9 +393,9 @@ Partial Public Class AjaxRequest
     End Sub
 #End Region
 
-    Private Sub WriteConent(ByVal message As String)
-        Dim _uname As String = Session("OfficeWallOMUserName")
-        Dim _ukey As String = Session("OfficeWallOMUserKey")
+    Private Sub WriteContent(ByVal message As String)
+        Dim _uname As String = Session(OfficeWallUserNameKey)
+        Dim _ukey As String = Session(OfficeWallUserKey)
         If Not String.IsNullOrEmpty(_uname) Then
             Dim mode As String = Request("mode").ToLower
             Select Case mode.ToLower
@@ -408,7 +407,7 @@ Partial Public Class AjaxRequest
         Response.End()
     End Sub
 
-    Private Function ReplaceKey(ByVal ukey As String) As Object
+    Private Function ReplaceKey(ByVal ukey As String) As String
         Return ukey.Replace(" ", "+").Replace("\/", "/")
     End Function
 End Class

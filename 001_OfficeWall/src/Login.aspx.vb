@@ -24,7 +24,7 @@ Public Class Login
 
         Session(OfficeWallUserNameKey) = user.Username
         Session(OfficeWallUserKey) = user.UserKey
-        Session(OfficeWallKey) = accessToken
+        Session(OfficeWallSessionKey) = accessToken
         Session(OfficeWallDisplayNameKey) = user.DisplayName
         Session(OfficeWallIsAdminKey) = user.IsAdmin
         Response.Redirect(If(String.IsNullOrEmpty(Request("ReturnUrl")), "Login.aspx", Request("ReturnUrl")))

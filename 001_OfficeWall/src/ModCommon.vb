@@ -20,7 +20,7 @@ Public Module ModCommon
     ''' <summary>
     ''' Key Used to reference session object in session
     ''' </summary>
-    Public Const OfficeWallKey As String = "OfficeWallOMSessionKey"
+    Public Const OfficeWallSessionKey As String = "OfficeWallOMSessionKey"
     ''' <summary>
     ''' Key Used to reference user display name in session
     ''' </summary>

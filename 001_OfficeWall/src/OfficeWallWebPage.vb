@@ -29,7 +29,7 @@ Public Class OfficeWallWebPage
             .UserKey = senderKey, .DisplayName = Convert.ToString(Session(OfficeWallDisplayNameKey))}
 
         If isAll Then
-            OfficeWallRepository.CreateNotification((From u In OM.LSPro.GetAllUsers(Convert.ToString(Session(OfficeWallKey)))
+            OfficeWallRepository.CreateNotification((From u In OM.LSPro.GetAllUsers(Convert.ToString(Session(OfficeWallSessionKey)))
                                                      Where u.UserKey <> senderKey
                                                      Select newNotification(u.UserKey)).ToList())
         ElseIf Not String.IsNullOrEmpty(toUserKey) AndAlso toUserKey <> senderKey Then

@@ -12,23 +12,23 @@ Public Class ProfileImage
 
         ' Stays False when the session token or userkey is empty, or no photo came back, so the
         ' placeholder is used.
-        Dim man As Boolean
+        Dim hasPhoto As Boolean
         Dim contentType As String = "image/jpeg"
         '從客戶端檢索來的 byte 陣列。
-        If Not String.IsNullOrEmpty(Session("OfficeWallOMSessionKey")) AndAlso Not String.IsNullOrEmpty(Request("userkey")) Then
-            Dim photo = GetUserPhoto(Session("OfficeWallOMSessionKey"), Request("userkey"))
+        If Not String.IsNullOrEmpty(Session(OfficeWallSessionKey)) AndAlso Not String.IsNullOrEmpty(Request("userkey")) Then
+            Dim photo = GetUserPhoto(Session(OfficeWallSessionKey), Request("userkey"))
 
             '將記憶體流轉換到圖像
             If photo IsNot Nothing Then
                 ' GDI+ needs the source stream open for the image's lifetime, so this MemoryStream
                 ' is not disposed here.
                 img = Image.FromStream(New IO.MemoryStream(photo))
-                man = True
+                hasPhoto = True
             End If
         End If
-        If Not man Then
+        If Not hasPhoto Then
 
-            Dim omUser = GetUser(Session("OfficeWallOMSessionKey"), Request("userkey"))
+            Dim omUser = GetUser(Session(OfficeWallSessionKey), Request("userkey"))
             ' Male is the fallback for an unknown user or any non-female gender.
             Dim PicName = "male_big.gif"
             If omUser IsNot Nothing Then
@@ -76,17 +76,13 @@ Public Class ProfileImage
             Exit Sub
         End If
 
-        Try
-            Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-                Using bw As New System.IO.BinaryWriter(fs)
-                    bw.Write(ImageData)
-                    bw.Flush()
-                    fs.Dispose()
-                End Using
+        Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+            Using bw As New System.IO.BinaryWriter(fs)
+                bw.Write(ImageData)
+                bw.Flush()
+                fs.Dispose()
             End Using
-        Catch ex As Exception
-            Throw
-        End Try
+        End Using
     End Sub
 
 End Class

@@ -2,8 +2,8 @@ Public Class Site
     Inherits System.Web.UI.MasterPage
 
     ''' <summary>
-    ''' Holds only a key name; this class never reads or writes it.
+    ''' The session key of the signed-in user's name, which the markup shows.
     ''' </summary>
-    Public UserNameKey As String = "OfficeWallOMUserName".ToString
+    Public UserNameKey As String = OfficeWallUserNameKey
 
 End Class
